@@ -489,8 +489,38 @@ Module Module1
             ClosePowerPoint(flag)
         End If
     End Sub
+
+    Private Sub showArtifact(ByVal applicationName As String, ByVal hwnd As IntPtr)
+        ' acomoda la ventana del artefacto abierto y responde con su hwnd (para activeWindow y checkDialogs)
+        refreshWindow(applicationName, position, instructionsSize, availableWidth, availableHeight)
+        hwndApp = hwnd
+        Results = hwndApp.ToString
+        'Quita el botón de cerrar y enfoca la ventana; user32 solo existe en Windows
+        On Error Resume Next
+        UtiHWND.SetStyle(hwndApp)
+        UtiHWND.SetActiveW(hwndApp)
+    End Sub
     ' definen las acciones que se llevan a cabo por cada tipo de artefacto
 #Region "Word"
+
+    Public Function OpenWord(ByVal documentName As String, ByVal reviewMode As Boolean)
+        'Abre el artefacto de Word; solo se cierra con close
+        On Error GoTo caught
+
+        If IsNothing(wdApp) Then
+            wdApp = CreateObject("Word.Application")
+            AddHandler wdApp.DocumentBeforeClose, AddressOf DocumentBeforeClose
+            IsVBATrusted(wdApp.Version, "Word")
+        End If
+        closeOk = False
+        wdDoc = wdApp.Documents.Open(documentName, ReadOnly:=reviewMode)
+        artifactName = wdDoc.FullName
+        wdApp.Visible = True
+        showArtifact("Word", wdApp.ActiveWindow.Hwnd)
+        Exit Function
+caught:
+        Results = """error"":""error"""
+    End Function
 
     Public Function SaveWord(ByRef questions As String)
         'guarda progreso del artefacto de Word
@@ -562,6 +592,25 @@ caught:
 #End Region
 
 #Region "Excel"
+    Public Function OpenExcel(ByVal documentName As String, ByVal scoring As String, ByVal reviewMode As Boolean)
+        'Abre la hoja de cálculo; el scoring ("none") se abre hasta save o macro
+        On Error GoTo caugh
+
+        If IsNothing(xlApp) Then
+            xlApp = CreateObject("Excel.Application")
+            AddHandler xlApp.WorkbookBeforeClose, AddressOf BeforeBookClose
+            IsVBATrusted(xlApp.Version, "Excel")
+        End If
+        closeOk = False
+        oBook = xlApp.Workbooks.Open(documentName, ReadOnly:=reviewMode)
+        artifactName = oBook.FullName
+        xlApp.Visible = True
+        showArtifact("Excel", xlApp.Hwnd)
+        Exit Function
+caugh:
+        Results = """error"":""error"""
+    End Function
+
     Private Sub BeforeBookClose(ByVal Wb As Excel.Workbook, ByRef Cancel As Boolean)
         'Activa la bandera de closeOk para indicar que ya se llego a un punto de cierre
         If closeOk = False And Wb.FullName = artifactName Then Cancel = True
@@ -635,6 +684,25 @@ caugh:
 #End Region
 
 #Region "PowerPoint"
+    Public Function OpenPowerPoint(ByVal documentName As String, ByVal reviewMode As Boolean)
+        'Abre la presentación de PowerPoint; solo se cierra con close
+        On Error GoTo caught
+
+        If IsNothing(pptApp) Then
+            pptApp = CreateObject("PowerPoint.Application")
+            AddHandler pptApp.PresentationBeforeClose, AddressOf BeforePresentationClose
+            IsVBATrusted(pptApp.Version, "PowerPoint")
+        End If
+        closeOk = False
+        pptPres = pptApp.Presentations.Open(documentName, ReadOnly:=reviewMode)
+        artifactName = pptPres.FullName
+        pptApp.Visible = Microsoft.Office.Core.MsoTriState.msoTrue
+        showArtifact("PowerPoint", pptApp.HWND)
+        Exit Function
+caught:
+        Results = """error"":""error"""
+    End Function
+
     Public Function SavePowerPoint(ByRef questions As String, ByRef scoring As String)
         'Guarda el progreso en Power Point
         On Error Resume Next

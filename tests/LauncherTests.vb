@@ -16,11 +16,11 @@ Public Class LauncherTests
     End Sub
 
     <Fact>
-    Public Sub OpenShowsEachArtifactAndRepliesItsWindow()
+    Public Sub OpenAndRescueShowEachArtifactAndReplyItsWindow()
         Using server As New Launcher
             Dim word = server.Send("open", "Word", server.Artifact("a.docx"), "2", "100", "False")
             Dim excel = server.Send("open", "Excel", server.Artifact("b.xlsx"), "4", "100", "False")
-            Dim powerPoint = server.Send("open", "PowerPoint", server.Artifact("c.pptx"), "1", "0", "False")
+            Dim powerPoint = server.Send("rescueArtifact", "PowerPoint", server.Artifact("c.pptx"), "1", "0", "False")
             Assert.Equal(3, {word, excel, powerPoint}.Where(Function(hwnd) CInt(hwnd) > 0).Distinct().Count())
             Dim shown = server.Stop()
             Assert.Contains("Word: WindowState=wdWindowStateNormal", shown)

@@ -27,7 +27,7 @@ Public Class Launcher
                     reply.ReadToEnd()
                 End Using
                 Exit For
-            Catch ex As SocketException
+            Catch ex As Exception When TypeOf ex Is SocketException OrElse TypeOf ex Is IOException
                 Threading.Thread.Sleep(200)
             End Try
         Next
@@ -83,6 +83,7 @@ Public Class Launcher
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If Not server.HasExited Then server.Kill()
+        server.WaitForExit()
     End Sub
 
 End Class

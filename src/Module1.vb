@@ -74,7 +74,7 @@ Module Module1
     Public Declare Function GetParent Lib "user32" _
     ( _
         ByVal hWnd As IntPtr _
-    ) As Long
+    ) As IntPtr
 
     Public Declare Function IsWindow Lib "user32" _
     ( _
@@ -96,7 +96,7 @@ Module Module1
     ( _
     ByVal WindowHandle As IntPtr, _
     ByVal Callback As EnumWindowProcess, _
-    ByVal lParam As Integer _
+    ByVal lParam As IntPtr _
     ) As Boolean
 
     'EnumWindows is used to search and fetch information about all windows on the system (including child windows).
@@ -230,7 +230,7 @@ Module Module1
 
         s.Connect(endPoint)
 
-        Dim byteSend As Byte() = Encoding.ASCII.GetBytes(arguments & "<EOF>")
+        Dim byteSend As Byte() = Encoding.UTF8.GetBytes(arguments & "<EOF>")
         Dim sent As Integer = s.Send(byteSend)
         Dim received As Integer = s.Receive(bytesReceived)
 
@@ -256,10 +256,15 @@ Module Module1
         Do
             Dim handler As Socket = listener.Accept()
             data = Nothing
+            Results = Nothing
             While True
                 bytes = New Byte(1024) {}
                 Dim rec As Integer = handler.Receive(bytes)
-                data += Encoding.ASCII.GetString(bytes, 0, rec)
+                If rec = 0 Then
+                    handler.Close()
+                    Continue Do
+                End If
+                data += Encoding.UTF8.GetString(bytes, 0, rec)
                 If data.IndexOf("<EOF>") > -1 Then
                     data = data.Replace("<EOF>", "")
                     Exit While
@@ -650,10 +655,12 @@ saveWorkbook:
         Results = jsonString
         Exit Function
 caugh:
-        If Err.Number = 1004 Then
+        If Err.Number = 1004 And IsNothing(oBooke) Then
             GoTo saveWorkbook
         End If
         Results = """error"":""error"""
+        If Not IsNothing(oBooke) Then oBooke.Close()
+        xlApp.DisplayAlerts = True
         Exit Function
     End Function
 
@@ -705,7 +712,7 @@ caught:
 
     Public Function SavePowerPoint(ByRef questions As String, ByRef scoring As String)
         'Guarda el progreso en Power Point
-        On Error Resume Next
+        On Error GoTo caught
 
         checkDialogs(hwndApp, "PowerPoint")
         Threading.Thread.Sleep(1)
@@ -742,7 +749,8 @@ caught:
         NAR(ppaddin2)
         Results = jsonString
         Exit Function
-
+caught:
+        Results = """error"":""error"""
     End Function
 
     Public Function ClosePowerPoint(ByVal flag As Boolean)

@@ -17,7 +17,7 @@ Public Class UtiHWND
     Public Declare Function GetWindowLong Lib "user32" Alias "GetWindowLongA" ( _
               ByVal hWnd As IntPtr, _
               ByVal nIndex As IntPtr _
-    ) As Long
+    ) As Integer
 
     Private Declare Function SetWindowLong Lib "user32" Alias "SetWindowLongA" ( _
               ByVal hWnd As IntPtr, _
@@ -28,7 +28,7 @@ Public Class UtiHWND
     Private Declare Function GetSystemMenu Lib "user32" ( _
               ByVal hWnd As IntPtr, _
               ByVal bRevert As IntPtr _
-    ) As Long
+    ) As IntPtr
 
     Private Declare Function DeleteMenu Lib "user32" ( _
               ByVal hMenu As IntPtr, _

@@ -1,3 +1,6 @@
+Imports System.Net.Sockets
+Imports System.Text
+
 ''' <summary>Each job as a user asks for it: a client instance sends it to the running server.</summary>
 Public Class LauncherTests
 
@@ -7,6 +10,13 @@ Public Class LauncherTests
     Public Sub ServerAnswersClientsAndLogsUntilExitApp()
         Using server As New Launcher
             Assert.Equal("no results", server.Send("checkDialogs", "0", "Word"))
+            Using dropped As New TcpClient("127.0.0.1", 9874)
+                dropped.GetStream().Write(Encoding.ASCII.GetBytes("x<> exitApp"), 0, 11)
+            End Using
+            Using probe As New TcpClient("127.0.0.1", 9874) With {.ReceiveTimeout = 10000}, reply As New StreamReader(probe.GetStream())
+                probe.GetStream().Write(Encoding.ASCII.GetBytes("<EOF>"), 0, 5)
+                Assert.Equal("no results", reply.ReadToEnd())
+            End Using
             server.Stop()
             Assert.Contains("LOG: Start Server.", server.Log)
             Assert.Contains("LOG: Start Client.", server.Log)
@@ -18,7 +28,7 @@ Public Class LauncherTests
     <Fact>
     Public Sub OpenAndRescueShowEachArtifactAndReplyItsWindow()
         Using server As New Launcher
-            Dim word = server.Send("open", "Word", server.Artifact("a.docx"), "2", "100", "False")
+            Dim word = server.Send("open", "Word", server.Artifact("tarea é.docx"), "2", "100", "False")
             Dim excel = server.Send("open", "Excel", server.Artifact("b.xlsx"), "4", "100", "False")
             Dim powerPoint = server.Send("rescueArtifact", "PowerPoint", server.Artifact("c.pptx"), "1", "0", "False")
             Assert.Equal(3, {word, excel, powerPoint}.Where(Function(hwnd) CInt(hwnd) > 0).Distinct().Count())
@@ -62,6 +72,10 @@ Public Class LauncherTests
             Assert.Equal(ErrorReply, server.Send("save", "Word", "{q1,q9}", "none"))
             server.Send("open", "Word", document, "5", "0", "True")
             Assert.Equal(ErrorReply, server.Send("save", "Word", "{q1}", "none"))
+            Dim scoring = server.Artifact("score.xlsm", "q1=1")
+            server.Send("open", "Excel", server.Artifact("b.xlsx"), "5", "0", "False")
+            Assert.Equal(ErrorReply, server.Send("save", "Excel", "{q1,q9}", scoring))
+            Assert.Contains("Excel: Close " & scoring, server.Stop())
         End Using
     End Sub
 
@@ -92,7 +106,7 @@ Public Class LauncherTests
             server.Send("macro", "Excel", "m", "undefined", server.Artifact("score.xlsm", "m=1"))
             server.Send("open", "PowerPoint", server.Artifact("c.pptx"), "5", "0", "False")
             server.Send("macro", "PowerPoint", "m", "undefined", server.Artifact("score.ppam", "m=1"))
-            Assert.Equal("{}", server.Send("save", "PowerPoint", "{m}", server.Artifact("other.ppam")))
+            Assert.Equal(ErrorReply, server.Send("save", "PowerPoint", "{m}", server.Artifact("other.ppam")))
             Dim shown = server.Stop()
             Assert.Contains("Word: Run m(p)", shown)
             Assert.Contains("Excel: Run m()", shown)
@@ -122,10 +136,10 @@ Public Class LauncherTests
     Public Sub CheckDialogsAndActiveWindowRunUpToUser32()
         Using server As New Launcher
             Dim hwnd = server.Send("open", "Word", server.Artifact("a.docx"), "5", "0", "False")
-            Assert.Equal(hwnd, server.Send("checkDialogs", hwnd, "Word"))
+            Assert.Equal("no results", server.Send("checkDialogs", hwnd, "Word"))
             Assert.Contains("Start checkD: " & hwnd, server.Log)
             Assert.Contains("Finish checkD.", server.Log)
-            Assert.Equal(hwnd, server.Send("activeWindow", hwnd))
+            Assert.Equal("no results", server.Send("activeWindow", hwnd))
             Assert.Contains("SetForegroundWindow", server.ClientErrors)
         End Using
     End Sub

@@ -54,7 +54,7 @@ Namespace Microsoft.Office.Core
             End Set
         End Property
 
-        ''' <summary>The value of the first line Macro=value in the open files.</summary>
+        ''' <summary>The value of the first line Macro=value in the open files; else error 1004, as Office raises.</summary>
         Public Function Run(ByVal Macro As String, ByVal ParamArray Args() As Object) As Object
             Show("Run " & Macro & "(" & String.Join(", ", Args) & ")")
             For Each file In Files
@@ -62,7 +62,7 @@ Namespace Microsoft.Office.Core
                     If line.StartsWith(Macro & "=") Then Return line.Substring(Macro.Length + 1)
                 Next
             Next
-            Throw New ArgumentException("No open file defines the macro " & Macro)
+            Throw New System.Runtime.InteropServices.COMException("No open file defines the macro " & Macro, &H800A03EC)
         End Function
 
         Public Sub Quit()

@@ -22,16 +22,21 @@ Public Class Launcher
         server.BeginOutputReadLine()
         For attempt = 1 To 100
             Try
-                Using probe As New TcpClient("127.0.0.1", 9874), reply As New StreamReader(probe.GetStream())
-                    probe.GetStream().Write(Encoding.ASCII.GetBytes("<EOF>"), 0, 5)
-                    reply.ReadToEnd()
-                End Using
+                Probe()
                 Exit For
             Catch ex As Exception When TypeOf ex Is SocketException OrElse TypeOf ex Is IOException
                 Threading.Thread.Sleep(200)
             End Try
         Next
     End Sub
+
+    ''' <summary>Sends an empty request straight over the socket and gives the server's reply.</summary>
+    Public Function Probe() As String
+        Using client As New TcpClient("127.0.0.1", 9874) With {.ReceiveTimeout = 10000}, reply As New StreamReader(client.GetStream())
+            client.GetStream().Write(Encoding.ASCII.GetBytes("<EOF>"), 0, 5)
+            Return reply.ReadToEnd()
+        End Using
+    End Function
 
     Private Sub Append(ByVal line As String)
         SyncLock shown

@@ -13,10 +13,7 @@ Public Class LauncherTests
             Using dropped As New TcpClient("127.0.0.1", 9874)
                 dropped.GetStream().Write(Encoding.ASCII.GetBytes("x<> exitApp"), 0, 11)
             End Using
-            Using probe As New TcpClient("127.0.0.1", 9874) With {.ReceiveTimeout = 10000}, reply As New StreamReader(probe.GetStream())
-                probe.GetStream().Write(Encoding.ASCII.GetBytes("<EOF>"), 0, 5)
-                Assert.Equal("no results", reply.ReadToEnd())
-            End Using
+            Assert.Equal("no results", server.Probe())
             server.Stop()
             Assert.Contains("LOG: Start Server.", server.Log)
             Assert.Contains("LOG: Start Client.", server.Log)

@@ -639,7 +639,7 @@ saveWorkbook:
         Dim pieces = units.Split(",")
         Dim pieceList As List(Of String) = pieces.ToList()
         Dim count = 1
-        Dim oBooke As Excel.Workbook = xlApp.Workbooks.Open(scoring)
+        Dim scoringBook As Excel.Workbook = xlApp.Workbooks.Open(scoring)
         For Each piece In pieceList
             jsonString = jsonString & """" & piece & """:""" & xlApp.Run(piece) & """"
             If count < pieceList.Count Then
@@ -649,17 +649,17 @@ saveWorkbook:
         Next
         jsonString = jsonString & "}"
 
-        oBooke.Close()
-        NAR(oBooke)
+        scoringBook.Close()
+        NAR(scoringBook)
         xlApp.DisplayAlerts = True
         Results = jsonString
         Exit Function
 caugh:
-        If Err.Number = 1004 And IsNothing(oBooke) Then
+        If Err.Number = 1004 And IsNothing(scoringBook) Then
             GoTo saveWorkbook
         End If
         Results = """error"":""error"""
-        If Not IsNothing(oBooke) Then oBooke.Close()
+        If Not IsNothing(scoringBook) Then scoringBook.Close()
         xlApp.DisplayAlerts = True
         Exit Function
     End Function
@@ -728,10 +728,10 @@ caught:
         Dim pieceList As List(Of String) = pieces.ToList()
         Dim count = 1
 
-        Dim ppaddin2 = pptApp.AddIns.Add(scoring)
+        Dim ppaddin = pptApp.AddIns.Add(scoring)
 
 
-        ppaddin2.Loaded = Microsoft.Office.Core.MsoTriState.msoTrue
+        ppaddin.Loaded = Microsoft.Office.Core.MsoTriState.msoTrue
 
         For Each piece In pieceList
             jsonString = jsonString & """" & piece & """:""" & pptApp.Run(piece) & """"
@@ -746,7 +746,7 @@ caught:
         pptApp.ActivePresentation.Save()
 
         pptApp.DisplayAlerts = PowerPoint.PpAlertLevel.ppAlertsAll
-        NAR(ppaddin2)
+        NAR(ppaddin)
         Results = jsonString
         Exit Function
 caught:
@@ -794,14 +794,14 @@ caught:
                 wdApp.Run(macroName, parameter)
             End If
         ElseIf applicationName Like "Excel" Then
-            Dim oBook As Excel.Workbook = xlApp.Workbooks.Open(scoring)
+            Dim scoringBook As Excel.Workbook = xlApp.Workbooks.Open(scoring)
 
             If parameter = "undefined" Then
                 xlApp.Run(macroName)
             Else
                 xlApp.Run(macroName, parameter)
             End If
-            oBook.Close()
+            scoringBook.Close()
         ElseIf applicationName Like "PowerPoint" Then
             Dim ppaddin As PowerPoint.AddIn = pptApp.AddIns.Add(scoring)
 

@@ -599,7 +599,7 @@ caught:
 #Region "Excel"
     Public Function OpenExcel(ByVal documentName As String, ByVal scoring As String, ByVal reviewMode As Boolean)
         'Abre la hoja de cálculo; el scoring ("none") se abre hasta save o macro
-        On Error GoTo caugh
+        On Error GoTo caught
 
         If IsNothing(xlApp) Then
             xlApp = CreateObject("Excel.Application")
@@ -612,7 +612,7 @@ caught:
         xlApp.Visible = True
         showArtifact("Excel", xlApp.Hwnd)
         Exit Function
-caugh:
+caught:
         Results = """error"":""error"""
     End Function
 
@@ -623,7 +623,7 @@ caugh:
 
     Public Function SaveExcel(ByRef questions As String, ByRef scoring As String)
         'Guarda el progreso en la hoja de cálculo de Excel
-        On Error GoTo caugh
+        On Error GoTo caught
 
         checkDialogs(xlApp.Hwnd, "Excel")
         Threading.Thread.Sleep(1)
@@ -654,7 +654,7 @@ saveWorkbook:
         xlApp.DisplayAlerts = True
         Results = jsonString
         Exit Function
-caugh:
+caught:
         If Err.Number = 1004 And IsNothing(scoringBook) Then
             GoTo saveWorkbook
         End If

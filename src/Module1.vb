@@ -27,7 +27,7 @@ Module Module1
     Private currentHeight As Integer
     Private closeOk As Object = False
     Private artifactName As String
-    Private ProccessApplication As String
+    Private ProcessApplication As String
     Private hwndApp As IntPtr = Nothing
     Private Const WM_CLOSE As Integer = &H10
     Private Const WM_ENABLE As Integer = &HA
@@ -365,11 +365,11 @@ Module Module1
             Dim parentIPtr As IntPtr
             parentIPtr = parent
             If application Like "Word" Then
-                ProccessApplication = "WINWORD"
+                ProcessApplication = "WINWORD"
             ElseIf application Like "Excel" Then
-                ProccessApplication = "EXCEL"
+                ProcessApplication = "EXCEL"
             ElseIf application Like "PowerPoint" Then
-                ProccessApplication = "POWERPNT"
+                ProcessApplication = "POWERPNT"
             End If
             'Search windows dialogs which could be related with the process. 
             'Sometimes Word read-only, save, and other kind of system dialogs could be located inside of the browser
@@ -399,13 +399,13 @@ Module Module1
                     Dim processName = p.ProcessName
 
                     'Check for Controls (Save as, read-only)
-                    If windowsControl.Contains(childType) And processName Like ProccessApplication Then
+                    If windowsControl.Contains(childType) And processName Like ProcessApplication Then
                         ds.Add(childHwnd)
                         warningCont += 1
                     End If
 
                     'Check for dialogs type 32770 (Do you wanna save ?)
-                    If String.Compare(childType, "#32770") = 0 And processName Like ProccessApplication Then
+                    If String.Compare(childType, "#32770") = 0 And processName Like ProcessApplication Then
                         ws.Add(childHwnd)
                         warningCont += 1
                     End If

@@ -346,9 +346,8 @@ Module Module1
     End Sub
     Public Sub activeWindow(ByVal hwnd As Long)
         'Enfoca al frente la ventana del hwnd recibido
-        If CInt(hwnd) > 0 Then
-            Dim hwndl As IntPtr = hwnd
-            Dim a As Integer = SetForegroundWindow(hwndl)
+        If hwnd > 0 Then
+            SetForegroundWindow(hwnd)
         End If
     End Sub
 
@@ -360,10 +359,7 @@ Module Module1
         Dim controlX As Integer = 1
         Dim warningDialogSwitcher As Boolean = False
         If hwnd.ToInt64() > 0 Then
-            Dim parent As Long
-            parent = GetParent(hwnd)
-            Dim parentIPtr As IntPtr
-            parentIPtr = parent
+            Dim parent As IntPtr = GetParent(hwnd)
             If application Like "Word" Then
                 ProcessApplication = "WINWORD"
             ElseIf application Like "Excel" Then
@@ -380,13 +376,12 @@ Module Module1
                 Threading.Thread.Sleep(1)
                 SendMessage(hwnd, WM_ACTIVATE, 0, 0)
                 Threading.Thread.Sleep(1)
-                Dim arrHandles() As IntPtr = GetChildWindows(parentIPtr)
+                Dim arrHandles() As IntPtr = GetChildWindows(parent)
                 Threading.Thread.Sleep(1)
                 Dim warningCont As Integer = 0
                 Dim ds As New List(Of IntPtr)
                 Dim ws As New List(Of IntPtr)
-                For Each _Handle As IntPtr In arrHandles
-                    Dim childHwnd As String = _Handle
+                For Each childHwnd As IntPtr In arrHandles
                     Dim childText As String = GetCaptionOfWindow(childHwnd)
                     Dim childType As String = GetClassNameOfWindow(childHwnd)
 
@@ -412,8 +407,7 @@ Module Module1
                 Next
 
 
-                For Each handleW As IntPtr In ws
-                    Dim handle As String = handleW
+                For Each handle As IntPtr In ws
                     'This code send a Close message to the windows handler retrieved.
                     activeWindow(hwnd)
                     Threading.Thread.Sleep(1)
@@ -425,8 +419,7 @@ Module Module1
                     Threading.Thread.Sleep(500)
                 Next
 
-                For Each controlH As IntPtr In ds
-                    Dim control As String = controlH
+                For Each control As IntPtr In ds
                     activeWindow(hwnd)
                     Threading.Thread.Sleep(1)
                     SendMessage(control, WM_CLOSE, 0, 0)
